@@ -1,0 +1,42 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Public Class WindowSelection
+
+    Public SStart As Point
+    Public SSize As Size
+    Dim m_mousedown As Boolean
+
+    ''' <summary>
+    ''' Copies the dragged rectangle into Main's boxes and fields before SetResizeRegion runs, then
+    ''' clears m_mousedown so later paints draw nothing.
+    ''' </summary>
+    Private Sub WindowSelection_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+        Me.Hide()
+        Main.txtX.Text = SStart.X
+        Main.pWindowX = SStart.X
+
+        Main.txtY.Text = SStart.Y
+        Main.pWindowY = SStart.Y
+
+        Main.txtW.Text = SSize.Width
+        Main.pWindowWidth = SSize.Width
+
+        Main.txtH.Text = SSize.Height
+        Main.pWindowHeight = SSize.Height
+
+        Main.SetResizeRegion()
+        m_mousedown = False
+
+    End Sub
+
+
+    ''' <summary>
+    ''' The outline is drawn only while m_mousedown is set.
+    ''' </summary>
+    Private Sub WindowSelection_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+        If m_mousedown Then
+            Dim rect As New Pen(Color.RoyalBlue, 3)
+            e.Graphics.DrawRectangle(rect, SStart.X, SStart.Y, SSize.Width, SSize.Height)
+        End If
+    End Sub
+End Class
