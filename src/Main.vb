@@ -123,8 +123,9 @@ Public Class Main
 
         Dim fi As System.Reflection.FieldInfo
         fi = GetType(AxHost).GetField("licenseKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        ' The key is set before Controls.Add, which creates the control.
-        fi.SetValue(Dskin, "<WBOCX_LICENSE_KEY>")
+        ' The key is set before Controls.Add, which creates the control. Where AxHost has no such
+        ' field (Mono), there is nothing to set.
+        If fi IsNot Nothing Then fi.SetValue(Dskin, "<WBOCX_LICENSE_KEY>")
         Dskin.Name = "Dskin"
         Me.Controls.Add(Dskin)
         'Location of Apps Help files
