@@ -711,10 +711,11 @@ Public Class Main
 
     Private Sub cmbMode_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbMode.SelectedIndexChanged
         SyncLock m_sync
-            ' The other formats need the resize option. For format 0, the checkbox is disabled and
-            ' the output stays 144x144.
+            ' The other formats need the resize option. For format 0, the checkbox is ticked and
+            ' disabled, so the output stays 144x144.
             pFormat = cmbMode.SelectedIndex
             If pFormat = 0 Then
+                cbxResize.Checked = True
                 cbxResize.Enabled = False
             Else
                 cbxResize.Enabled = True
@@ -767,30 +768,30 @@ Public Class Main
     End Sub
 
     ''' <summary>
-    ''' One handler serves both buttons. Bytes 4 and 5 of each message array take the version pair
-    ''' 1.0 or 1.1.
+    ''' One handler serves both buttons. Bytes 20 and 21 of each message array, the MSEX version,
+    ''' take the version pair 1.0 or 1.1.
     ''' </summary>
     Private Sub RB10_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles RB10.Click, RB11.Click
         If RB10.Checked Then
             SyncLock m_sync
                 m_CITPVersion = 10
-                CITP_Bytes_MSEX_VSrc_Message(4) = 1
-                CITP_Bytes_MSEX_VSrc_Message(5) = 0
-                CITP_Bytes_MSEX_ELin_Message(4) = 1
-                CITP_Bytes_MSEX_ELin_Message(5) = 0
-                CITP_Bytes_MSEX_SInf_Message(4) = 1
-                CITP_Bytes_MSEX_SInf_Message(5) = 0
+                CITP_Bytes_MSEX_VSrc_Message(20) = 1
+                CITP_Bytes_MSEX_VSrc_Message(21) = 0
+                CITP_Bytes_MSEX_ELin_Message(20) = 1
+                CITP_Bytes_MSEX_ELin_Message(21) = 0
+                CITP_Bytes_MSEX_SInf_Message(20) = 1
+                CITP_Bytes_MSEX_SInf_Message(21) = 0
             End SyncLock
         End If
         If RB11.Checked Then
             SyncLock m_sync
                 m_CITPVersion = 11
-                CITP_Bytes_MSEX_VSrc_Message(4) = 1
-                CITP_Bytes_MSEX_VSrc_Message(5) = 1
-                CITP_Bytes_MSEX_ELin_Message(4) = 1
-                CITP_Bytes_MSEX_ELin_Message(5) = 1
-                CITP_Bytes_MSEX_SInf_Message(4) = 1
-                CITP_Bytes_MSEX_SInf_Message(5) = 1
+                CITP_Bytes_MSEX_VSrc_Message(20) = 1
+                CITP_Bytes_MSEX_VSrc_Message(21) = 1
+                CITP_Bytes_MSEX_ELin_Message(20) = 1
+                CITP_Bytes_MSEX_ELin_Message(21) = 1
+                CITP_Bytes_MSEX_SInf_Message(20) = 1
+                CITP_Bytes_MSEX_SInf_Message(21) = 1
             End SyncLock
         End If
     End Sub
@@ -885,9 +886,9 @@ Public Class Main
                             Dim ConIndex As Integer
                             SyncLock m_sync
                                 SendStream = True
-                                ' TimerOUT is not started here. SendStream therefore stays True
-                                ' until a later RqSt starts the timer and it expires.
+                                TimerOUT.Stop()
                                 TimerOUT.Interval = 60000
+                                TimerOUT.Start()
                                 ConIndex = AppCount - 1
                             End SyncLock
                             Dim thishar As Char
