@@ -7,6 +7,24 @@ Public Class WindowSelection
     Dim m_mousedown As Boolean
 
     ''' <summary>
+    ''' Pressing the mouse starts the drag at the pointer.
+    ''' </summary>
+    Private Sub WindowSelection_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+        SStart = e.Location
+        m_mousedown = True
+    End Sub
+
+    ''' <summary>
+    ''' While the mouse is pressed, the size follows the pointer and the outline is repainted.
+    ''' </summary>
+    Private Sub WindowSelection_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+        If m_mousedown Then
+            SSize = New Size(e.X - SStart.X, e.Y - SStart.Y)
+            Me.Invalidate()
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Copies the dragged rectangle into Main's boxes and fields before SetResizeRegion runs, then
     ''' clears m_mousedown so later paints draw nothing.
     ''' </summary>
