@@ -336,6 +336,13 @@ Public Class Main
                     ' replaced.
                     TargetBit = New Bitmap(t_ScaleWidth, t_ScaleHeight)
 
+                    If t_flipX Or t_flipY Then
+                        ' Under Mono, RotateFlip leaves a bitmap that a Graphics has drawn on as it
+                        ' was; its copy flips.
+                        Dim drawn As Bitmap = bitimage
+                        bitimage = CType(drawn.Clone(), Bitmap)
+                        drawn.Dispose()
+                    End If
                     If t_flipY Then
                         ' Rotate180FlipX gives the same result as a vertical flip,
                         ' RotateNoneFlipY.
