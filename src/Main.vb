@@ -635,12 +635,13 @@ Public Class Main
     End Sub
 
     ''' <summary>
-    ''' These handlers only update the stored settings. The capture region itself changes on Apply
-    ''' through SetResizeRegion.
+    ''' These handlers only update the stored settings, with the values that SetResizeRegion takes,
+    ''' so that a value it refuses does not reach the capture. The capture region itself changes on
+    ''' Apply through SetResizeRegion.
     ''' </summary>
     Private Sub txtX_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtX.TextChanged
         If isloaded Then
-            If IsNumeric(txtX.Text) Then
+            If IsNumeric(txtX.Text) AndAlso CType(txtX.Text, Double) >= 0 Then
                 pWindowX = CType(txtX.Text, Integer)
             End If
             RW_Settings.WriteConfig()
@@ -649,7 +650,7 @@ Public Class Main
 
     Private Sub txtY_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtY.TextChanged
         If isloaded Then
-            If IsNumeric(txtY.Text) Then
+            If IsNumeric(txtY.Text) AndAlso CType(txtY.Text, Double) >= 0 Then
                 pWindowY = CType(txtY.Text, Integer)
             End If
             RW_Settings.WriteConfig()
@@ -658,7 +659,7 @@ Public Class Main
 
     Private Sub txtW_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtW.TextChanged
         If isloaded Then
-            If IsNumeric(txtW.Text) Then
+            If IsNumeric(txtW.Text) AndAlso CType(txtW.Text, Double) > 0 Then
                 pWindowWidth = CType(txtW.Text, Integer)
             End If
             RW_Settings.WriteConfig()
@@ -667,7 +668,7 @@ Public Class Main
 
     Private Sub txtH_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtH.TextChanged
         If isloaded Then
-            If IsNumeric(txtH.Text) Then
+            If IsNumeric(txtH.Text) AndAlso CType(txtH.Text, Double) > 0 Then
                 pWindowHeight = CType(txtH.Text, Integer)
             End If
             RW_Settings.WriteConfig()
