@@ -1,0 +1,65 @@
+Imports PBDesktopStreamer.TcpSock
+
+''' <summary>
+''' TcpSock.TCPServer through its public calls, in the two modes the program does not use itself.
+''' </summary>
+Public Class TcpSockTests
+
+    <Fact>
+    Public Sub MultiClientServerSendsToEveryClientAndRaisesWhatEachSends()
+        Dim server As New TCPServer(Nothing)
+        Dim received As New Concurrent.BlockingCollection(Of Byte())
+        AddHandler server.NewMessage, Sub(bytes) received.Add(bytes)
+        server.StartMultiClientServerMode(6950, True)
+        Assert.True(WaitFor(Function() server.State = "Started", 5))
+        Using a As New TcpClient, b As New TcpClient
+            a.Connect(HostAddress(), 6950)
+            b.Connect(HostAddress(), 6950)
+            Assert.True(WaitFor(Function() server.State = "Connected 2", 5))
+            server.SendByteMessage(New Byte() {1, 2, 3})
+            For Each client In {a, b}
+                Dim got(2) As Byte
+                client.GetStream().Read(got, 0, 3)
+                Assert.Equal({1, 2, 3}, got)
+            Next
+            b.GetStream().Write({9}, 0, 1)
+            Dim message As Byte() = Nothing
+            Assert.True(received.TryTake(message, 5000))
+            Assert.Equal({9}, message)
+            a.Close()
+            Assert.True(WaitFor(Function() server.State = "Connected 1", 5))
+        End Using
+        server.StopMultiClientServerMode()
+        Assert.True(WaitFor(Function() server.State = "Stopped", 5))
+        Assert.Throws(Of SocketException)(Sub() Call New TcpClient().Connect(HostAddress(), 6950))
+    End Sub
+
+    <Fact>
+    Public Sub ClientOnlyModeSendsReceivesAndReconnects()
+        Dim listener As New TcpListener(HostAddress(), 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim client As New TCPServer(Nothing)
+        Dim received As New Concurrent.BlockingCollection(Of Byte())
+        AddHandler client.NewMessage, Sub(bytes) received.Add(bytes)
+        client.SendByteMessage(New Byte() {4, 5})
+        client.StartClientOnlyMode(HostAddress().ToString(), port, True)
+        Using peer = listener.AcceptTcpClient()
+            Dim got(1) As Byte
+            peer.GetStream().Read(got, 0, 2)
+            Assert.Equal({4, 5}, got)
+            peer.GetStream().Write({7}, 0, 1)
+            Dim message As Byte() = Nothing
+            Assert.True(received.TryTake(message, 5000))
+            Assert.Equal({7}, message)
+        End Using
+        ' The peer has gone: the client connects again.
+        listener.Server.ReceiveTimeout = 5000
+        Using again = listener.AcceptTcpClient()
+            Assert.True(WaitFor(Function() client.State = "Connected", 5))
+            client.StopClientOnlyMode()
+            Assert.True(WaitFor(Function() client.State = "Stopped", 5))
+        End Using
+        listener.Stop()
+    End Sub
+End Class
