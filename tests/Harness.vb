@@ -61,6 +61,27 @@ Public Class ProgramFixture
                     End Function)
     End Function
 
+    ''' <summary>Ticks or unticks Force Stream, as a click does.</summary>
+    Public Sub ForceStream()
+        OnUi(Sub() Raise(Main.cbxForceStream, "OnClick", EventArgs.Empty))
+    End Sub
+
+    ''' <summary>
+    ''' With the pattern shown and Force Stream ticked, hands a listener to the body; then unticks
+    ''' Force Stream and closes the pattern.
+    ''' </summary>
+    Public Sub Streaming(ByVal pattern As Form, ByVal body As Action(Of Multicast))
+        Try
+            Using group As New Multicast
+                ForceStream()
+                body(group)
+            End Using
+        Finally
+            ForceStream()
+            OnUi(Sub() pattern.Close())
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If UiThread.IsAlive Then Close()
         Environment.CurrentDirectory = Path.GetTempPath()

@@ -35,10 +35,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub RgbFramesCarryTheRegionBottomRowFirstInEachByteOrderAndFlip()
-        Dim pattern = P.ShowPattern(600, 300, 144, 144)
-        Try
-            Using group As New Multicast
-                P.OnUi(Sub() Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty))
+        P.Streaming(P.ShowPattern(600, 300, 144, 144),
+            Sub(group)
                 Dim frame = group.Fresh()
                 Assert.Equal("RGB8", Text.Encoding.ASCII.GetString(frame, 28, 4))
                 Assert.Equal(62247, frame.Length)
@@ -64,15 +62,9 @@ Public Class JobTests
                 P.OnUi(Sub() P.Main.cbxFlipVert.Checked = True)
                 frame = group.Fresh()
                 Assert.Equal({0, 0, 255}, Pixel(frame, 36, 108))    ' red from the top
-                Assert.Equal({255, 0, 0}, Pixel(frame, 36, 36))    ' blue from the bottom
+                Assert.Equal({255, 0, 0}, Pixel(frame, 36, 36))     ' blue from the bottom
                 P.OnUi(Sub() P.Main.cbxFlipVert.Checked = False)
-            End Using
-        Finally
-            P.OnUi(Sub()
-                       Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       pattern.Close()
-                   End Sub)
-        End Try
+            End Sub)
     End Sub
 
     <Fact>
@@ -117,9 +109,9 @@ Public Class JobTests
     Public Sub ForceStreamSendsFramesWithoutARequest()
         Using group As New Multicast
             Assert.Equal(0, group.Count(1))
-            P.OnUi(Sub() Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty))
+            P.ForceStream()
             Assert.NotNull(group.Receive("StFr", 2))
-            P.OnUi(Sub() Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty))
+            P.ForceStream()
             group.Count(0.5)
             Assert.Equal(0, group.Count(1))
         End Using
@@ -127,38 +119,26 @@ Public Class JobTests
 
     <Fact>
     Public Sub ApplyRoundsAnOddWidthDownAndLeavesANegativeXAsItWas()
-        Dim pattern = P.ShowPattern(600, 300, 144, 144)
-        Try
-            P.OnUi(Sub()
-                       P.Main.txtX.Text = "-5"
-                       P.Main.txtW.Text = "145"
-                       P.Main.btnApply.PerformClick()
-                   End Sub)
-            Assert.Equal("144", P.OnUi(Function() P.Main.txtW.Text))
-            Assert.Equal(600, P.Main.pWindowX)
-            Using group As New Multicast
-                P.OnUi(Sub() Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty))
+        P.Streaming(P.ShowPattern(600, 300, 144, 144),
+            Sub(group)
+                P.OnUi(Sub()
+                           P.Main.txtX.Text = "-5"
+                           P.Main.txtW.Text = "145"
+                           P.Main.btnApply.PerformClick()
+                       End Sub)
+                Assert.Equal("144", P.OnUi(Function() P.Main.txtW.Text))
+                Assert.Equal(600, P.Main.pWindowX)
                 Dim frame = group.Fresh()
                 Assert.Equal({255, 0, 0}, Pixel(frame, 2, 141))     ' blue up to the left edge
                 Assert.Equal({0, 255, 255}, Pixel(frame, 141, 141)) ' yellow up to the right edge
-            End Using
-        Finally
-            P.OnUi(Sub()
-                       Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       pattern.Close()
-                   End Sub)
-        End Try
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub JpegFramesAre144WithResizeAndTheRegionWithoutAndBmpAfterIs144Again()
-        Dim pattern = P.ShowPattern(600, 300, 200, 100)
-        Try
-            Using group As New Multicast
-                P.OnUi(Sub()
-                           P.Main.cmbMode.SelectedIndex = 1
-                           Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       End Sub)
+        P.Streaming(P.ShowPattern(600, 300, 200, 100),
+            Sub(group)
+                P.OnUi(Sub() P.Main.cmbMode.SelectedIndex = 1)
                 Dim frame = group.Fresh()
                 Assert.Equal("JPEG", Text.Encoding.ASCII.GetString(frame, 28, 4))
                 Assert.Equal(frame.Length - 39, frame(36) + frame(37) * 256)
@@ -182,13 +162,7 @@ Public Class JobTests
                 Assert.Equal(144, Width(frame))
                 Assert.Equal(144, Height(frame))
                 Assert.Equal({255, 0, 0}, Pixel(frame, 36, 108))
-            End Using
-        Finally
-            P.OnUi(Sub()
-                       Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       pattern.Close()
-                   End Sub)
-        End Try
+            End Sub)
     End Sub
 
     <Fact>
@@ -205,54 +179,36 @@ Public Class JobTests
 
     <Fact>
     Public Sub PickDragSetsTheRegionAndItsFrames()
-        Dim pattern = P.OnUi(Function() ProgramFixture.Pattern(100, 50, 200, 200))
-        Try
-            P.OnUi(Sub()
-                       P.Main.cmbMode.SelectedIndex = 0
-                       P.Main.btnSet.PerformClick()
-                       Dim overlay = Application.OpenForms.OfType(Of PBDesktopStreamer.WindowSelection)().Single()
-                       Raise(overlay, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 100, 50, 0))
-                       Raise(overlay, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 300, 250, 0))
-                       Raise(overlay, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 300, 250, 0))
-                   End Sub)
-            Assert.Equal({"100", "50", "200", "200"}, P.OnUi(Function() {P.Main.txtX.Text, P.Main.txtY.Text, P.Main.txtW.Text, P.Main.txtH.Text}))
-            Assert.Equal({100, 50, 200, 200}, {P.Main.pWindowX, P.Main.pWindowY, P.Main.pWindowWidth, P.Main.pWindowHeight})
-            Using group As New Multicast
-                P.OnUi(Sub() Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty))
+        P.OnUi(Sub() P.Main.cmbMode.SelectedIndex = 0)
+        P.Streaming(P.OnUi(Function() ProgramFixture.Pattern(100, 50, 200, 200)),
+            Sub(group)
+                P.OnUi(Sub()
+                           P.Main.btnSet.PerformClick()
+                           Dim overlay = Application.OpenForms.OfType(Of PBDesktopStreamer.WindowSelection)().Single()
+                           Raise(overlay, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 100, 50, 0))
+                           Raise(overlay, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 300, 250, 0))
+                           Raise(overlay, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 300, 250, 0))
+                       End Sub)
+                Assert.Equal({"100", "50", "200", "200"}, P.OnUi(Function() {P.Main.txtX.Text, P.Main.txtY.Text, P.Main.txtW.Text, P.Main.txtH.Text}))
+                Assert.Equal({100, 50, 200, 200}, {P.Main.pWindowX, P.Main.pWindowY, P.Main.pWindowWidth, P.Main.pWindowHeight})
                 Dim frame = group.Fresh()
                 Assert.Equal({0, 0, 255}, Pixel(frame, 36, 36))     ' red
                 Assert.Equal({0, 255, 255}, Pixel(frame, 108, 108)) ' yellow
-            End Using
-        Finally
-            P.OnUi(Sub()
-                       Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       pattern.Close()
-                   End Sub)
-        End Try
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub FpsSetsTheFrameInterval()
-        Dim pattern = P.ShowPattern(600, 300, 144, 144)
-        Try
-            Using group As New Multicast
-                P.OnUi(Sub()
-                           P.Main.numRefresh.Value = 2
-                           Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       End Sub)
+        P.Streaming(P.ShowPattern(600, 300, 144, 144),
+            Sub(group)
+                P.OnUi(Sub() P.Main.numRefresh.Value = 2)
                 group.Count(0.5)
                 Assert.InRange(group.Count(3), 4, 7)
                 P.OnUi(Sub() P.Main.numRefresh.Value = 20)
                 group.Count(0.5)
                 Assert.InRange(group.Count(3), 30, 62)
-            End Using
-        Finally
-            P.OnUi(Sub()
-                       P.Main.numRefresh.Value = 10
-                       Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-                       pattern.Close()
-                   End Sub)
-        End Try
+                P.OnUi(Sub() P.Main.numRefresh.Value = 10)
+            End Sub)
     End Sub
 
     <Fact>
@@ -338,10 +294,8 @@ Public Class JobTests
         Dim pattern = P.ShowPattern(600, 300, 144, 144)
         P.OnUi(Sub() P.Main.numRefresh.Value = 7)
         Assert.Contains("FPS=7", File.ReadAllText(P.Config))
-        P.OnUi(Sub()
-                   P.Main.cbxFlipHor.Checked = True
-                   Raise(P.Main.cbxForceStream, "OnClick", EventArgs.Empty)
-               End Sub)
+        P.OnUi(Sub() P.Main.cbxFlipHor.Checked = True)
+        P.ForceStream()
         Dim port = P.Main.TCPPort
         Using group As New Multicast
             Assert.NotNull(group.Receive("StFr", 2))
