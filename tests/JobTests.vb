@@ -9,11 +9,12 @@ Public Class JobTests
 
     Public Sub New(ByVal fixture As ProgramFixture)
         P = fixture
-        ' Every test begins with no stream running.
+        ' Every test begins with no stream running, and no frame of one still under way.
         P.OnUi(Sub()
                    P.Main.TimerOUT.Stop()
                    P.Main.SendStream = False
                End Sub)
+        Thread.Sleep(300)
     End Sub
 
     <Fact>
