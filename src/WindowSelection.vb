@@ -25,8 +25,9 @@ Public Class WindowSelection
     End Sub
 
     ''' <summary>
-    ''' Copies the dragged rectangle into Main's boxes and fields before SetResizeRegion runs, then
-    ''' clears m_mousedown so later paints draw nothing.
+    ''' Copies the dragged rectangle into Main's boxes and X/Y fields before SetResizeRegion runs, then
+    ''' clears m_mousedown so later paints draw nothing. Width and height reach Main only through the
+    ''' boxes, whose handlers refuse 0 or less (a click without a drag, a drag up or to the left).
     ''' </summary>
     Private Sub WindowSelection_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         Me.Hide()
@@ -37,10 +38,8 @@ Public Class WindowSelection
         Main.pWindowY = SStart.Y
 
         Main.txtW.Text = SSize.Width
-        Main.pWindowWidth = SSize.Width
 
         Main.txtH.Text = SSize.Height
-        Main.pWindowHeight = SSize.Height
 
         Main.SetResizeRegion()
         m_mousedown = False

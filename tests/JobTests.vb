@@ -183,18 +183,25 @@ Public Class JobTests
         P.OnUi(Sub() P.Main.cmbMode.SelectedIndex = 0)
         P.Streaming(P.OnUi(Function() ProgramFixture.Pattern(100, 50, 200, 200)),
             Sub(group)
-                P.OnUi(Sub()
-                           P.Main.btnSet.PerformClick()
-                           Dim overlay = Application.OpenForms.OfType(Of PBDesktopStreamer.WindowSelection)().Single()
-                           Raise(overlay, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 100, 50, 0))
-                           Raise(overlay, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 300, 250, 0))
-                           Raise(overlay, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 300, 250, 0))
-                       End Sub)
-                Assert.Equal({"100", "50", "200", "200"}, P.OnUi(Function() {P.Main.txtX.Text, P.Main.txtY.Text, P.Main.txtW.Text, P.Main.txtH.Text}))
-                Assert.Equal({100, 50, 200, 200}, {P.Main.pWindowX, P.Main.pWindowY, P.Main.pWindowWidth, P.Main.pWindowHeight})
-                Dim frame = group.Fresh()
-                Assert.Equal({0, 0, 255}, Pixel(frame, 36, 36))     ' red
-                Assert.Equal({0, 255, 255}, Pixel(frame, 108, 108)) ' yellow
+                ' A drag, then a click without a move and a drag up and to the left: those two move X
+                ' and Y to where they began, while W and H keep their last good values.
+                For Each drag In {({100, 50, 300, 250}), ({150, 80, 150, 80}), ({400, 300, 250, 200})}
+                    P.OnUi(Sub()
+                               P.Main.btnSet.PerformClick()
+                               Dim overlay = Application.OpenForms.OfType(Of PBDesktopStreamer.WindowSelection)().Single()
+                               Raise(overlay, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, drag(0), drag(1), 0))
+                               Raise(overlay, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, drag(2), drag(3), 0))
+                               Raise(overlay, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, drag(2), drag(3), 0))
+                           End Sub)
+                    Assert.Equal({drag(0), drag(1), 200, 200}, {P.Main.pWindowX, P.Main.pWindowY, P.Main.pWindowWidth, P.Main.pWindowHeight})
+                    Dim frame = group.Fresh()
+                    Assert.NotNull(frame)
+                    If drag(0) = 100 Then
+                        Assert.Equal({"100", "50", "200", "200"}, P.OnUi(Function() {P.Main.txtX.Text, P.Main.txtY.Text, P.Main.txtW.Text, P.Main.txtH.Text}))
+                        Assert.Equal({0, 0, 255}, Pixel(frame, 36, 36))     ' red
+                        Assert.Equal({0, 255, 255}, Pixel(frame, 108, 108)) ' yellow
+                    End If
+                Next
             End Sub)
     End Sub
 
