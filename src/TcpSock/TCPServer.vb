@@ -106,12 +106,17 @@ Public Class TCPServer
     Public Sub SetSingleClientServerMode(ByVal Port As Integer)
         m_Port = Port
     End Sub
+    ''' <summary>
+    ''' A background thread: a status event that the stopped UI thread never runs leaves it waiting
+    ''' in Invoke, and that must not keep the process alive once the window has closed.
+    ''' </summary>
     Public Sub StartSingleClientServerMode(ByVal Port As Integer, ByVal NoDelay As Boolean)
         m_Port = Port
         m_NoDelay = NoDelay
 
         m_TCPSingleClientServerThread = New Thread(AddressOf TCPServerSingleClient)
         m_TCPSingleClientServerThread.Name = "TCPSingleClientServerThread on Port " & Port.ToString
+        m_TCPSingleClientServerThread.IsBackground = True
         m_TCPSingleClientServerThread.Start()
     End Sub
     Private m_TCPSingleClientServerThread As Thread
