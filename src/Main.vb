@@ -325,7 +325,12 @@ Public Class Main
                     rt.Height = t_height
                     bitimage = New Bitmap(rt.Width, rt.Height, PixelFormat.Format32bppArgb)
                     Dim g As Graphics = Graphics.FromImage(bitimage)
-                    g.CopyFromScreen(rt.X, rt.Y, 0, 0, rt.Size, CopyPixelOperation.SourceCopy)
+                    ' Only the part of the region that lies on the desktop is copied, to its place
+                    ' in the bitmap; the rest stays black.
+                    Dim onDesktop As Rectangle = Rectangle.Intersect(rt, SystemInformation.VirtualScreen)
+                    If Not onDesktop.IsEmpty Then
+                        g.CopyFromScreen(onDesktop.X, onDesktop.Y, onDesktop.X - rt.X, onDesktop.Y - rt.Y, onDesktop.Size, CopyPixelOperation.SourceCopy)
+                    End If
                     g.Dispose()
                     If TargetBit IsNot Nothing Then
                         TargetBit.Dispose()
@@ -573,8 +578,9 @@ Public Class Main
     End Sub
 
     ''' <summary>
-    ''' Negative or non-numeric X and Y keep their previous values. Width and height must be above 0
-    ''' and are rounded down to an even number, so 1367 becomes 1366 and 1367.5 also becomes 1366.
+    ''' Negative or non-numeric X and Y keep their previous values. Width and height must be 2 or
+    ''' more, since below that they would round to 0, and are rounded down to an even number, so 1367
+    ''' becomes 1366 and 1367.5 also becomes 1366.
     ''' The capture thread only sees the new values from here.
     ''' </summary>
     Public Sub SetResizeRegion()
@@ -585,13 +591,13 @@ Public Class Main
             pWindowY = CType(txtY.Text, Integer)
         End If
 
-        If IsNumeric(txtW.Text) AndAlso CType(txtW.Text, Double) > 0 Then
+        If IsNumeric(txtW.Text) AndAlso CType(txtW.Text, Double) >= 2 Then
             Dim tempval As Integer
             tempval = CType(CType(txtW.Text, Double) - CType(txtW.Text, Double) Mod 2, Integer)
             txtW.Text = CStr(tempval)
             pWindowWidth = tempval
         End If
-        If IsNumeric(txtH.Text) AndAlso CType(txtH.Text, Double) > 0 Then
+        If IsNumeric(txtH.Text) AndAlso CType(txtH.Text, Double) >= 2 Then
             Dim tempval As Integer
             tempval = CType(CType(txtH.Text, Double) - CType(txtH.Text, Double) Mod 2, Integer)
             txtH.Text = CStr(tempval)
@@ -659,7 +665,7 @@ Public Class Main
 
     Private Sub txtW_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtW.TextChanged
         If isloaded Then
-            If IsNumeric(txtW.Text) AndAlso CType(txtW.Text, Double) > 0 Then
+            If IsNumeric(txtW.Text) AndAlso CType(txtW.Text, Double) >= 2 Then
                 pWindowWidth = CType(txtW.Text, Integer)
             End If
             RW_Settings.WriteConfig()
@@ -668,7 +674,7 @@ Public Class Main
 
     Private Sub txtH_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtH.TextChanged
         If isloaded Then
-            If IsNumeric(txtH.Text) AndAlso CType(txtH.Text, Double) > 0 Then
+            If IsNumeric(txtH.Text) AndAlso CType(txtH.Text, Double) >= 2 Then
                 pWindowHeight = CType(txtH.Text, Integer)
             End If
             RW_Settings.WriteConfig()

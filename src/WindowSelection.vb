@@ -27,7 +27,7 @@ Public Class WindowSelection
     ''' <summary>
     ''' Copies the dragged rectangle into Main's boxes and X/Y fields before SetResizeRegion runs, then
     ''' clears m_mousedown so later paints draw nothing. Width and height reach Main only through the
-    ''' boxes, whose handlers refuse 0 or less (a click without a drag, a drag up or to the left).
+    ''' boxes, whose handlers refuse less than 2 (a click without a drag, a drag up or to the left).
     ''' </summary>
     Private Sub WindowSelection_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         Me.Hide()

@@ -119,8 +119,9 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub ApplyRoundsAnOddWidthDownAndLeavesANegativeXAsItWas()
-        P.Streaming(P.ShowPattern(600, 300, 144, 144),
+    Public Sub ApplyRoundsAnOddWidthDownRefusesANegativeXOrAWidthOf1AndLeavesBlackPastTheScreen()
+        Dim right = Screen.PrimaryScreen.Bounds.Right
+        P.Streaming(P.ShowPattern(right - 144, 300, 144, 144),
             Sub(group)
                 P.OnUi(Sub()
                            P.Main.txtX.Text = "-5"
@@ -128,10 +129,29 @@ Public Class JobTests
                            P.Main.btnApply.PerformClick()
                        End Sub)
                 Assert.Equal("144", P.OnUi(Function() P.Main.txtW.Text))
-                Assert.Equal(600, P.Main.pWindowX)
+                Assert.Equal(right - 144, P.Main.pWindowX)
                 Dim frame = group.Fresh()
                 Assert.Equal({255, 0, 0}, Pixel(frame, 2, 141))     ' blue up to the left edge
                 Assert.Equal({0, 255, 255}, Pixel(frame, 141, 141)) ' yellow up to the right edge
+
+                ' The right half of the region lies past the screen's right edge.
+                P.OnUi(Sub()
+                           P.Main.txtX.Text = CStr(right - 72)
+                           P.Main.btnApply.PerformClick()
+                       End Sub)
+                frame = group.Fresh()
+                Assert.Equal({0, 255, 0}, Pixel(frame, 36, 36))     ' green
+                Assert.Equal({0, 255, 255}, Pixel(frame, 36, 108))  ' yellow
+                Assert.Equal({0, 0, 0}, Pixel(frame, 108, 36))
+                Assert.Equal({0, 0, 0}, Pixel(frame, 108, 108))
+
+                ' 1 would round down to 0.
+                P.OnUi(Sub()
+                           P.Main.txtW.Text = "1"
+                           P.Main.btnApply.PerformClick()
+                       End Sub)
+                Assert.Equal(144, P.Main.pWindowWidth)
+                Assert.NotNull(group.Fresh())
             End Sub)
     End Sub
 
