@@ -190,7 +190,7 @@ Public Class TCPServer
             serverSocket = New Sockets.Socket(ep.Address.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
             If m_NoDelay Then
-                serverSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Debug, 1)
+                serverSocket.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, 1)
             End If
         Catch ex As Exception
             RaiseStatusEvent("Server could not be started. Check Port settings.")
@@ -373,7 +373,7 @@ Public Class TCPServer
             serverSocket = New Sockets.Socket(ep.Address.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
             If m_NoDelay Then
-                serverSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Debug, 1)
+                serverSocket.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, 1)
             End If
         Catch ex As Exception
             RaiseStatusEvent("Server could not be started. Check Port settings.")
@@ -611,7 +611,7 @@ Public Class TCPServer
                     clientSocket = New Sockets.Socket(ep.Address.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
                     If m_NoDelay Then
-                        clientSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Debug, 1)
+                        clientSocket.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, 1)
                     End If
 
                     ' The socket is blocking, so Connect waits until it succeeds or fails. A
