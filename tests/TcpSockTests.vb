@@ -10,6 +10,8 @@ Public Class TcpSockTests
         Dim server As New TCPServer(Nothing)
         Dim received As New Concurrent.BlockingCollection(Of Byte())
         AddHandler server.NewMessage, Sub(bytes) received.Add(bytes)
+        ' A stop of every mode before the start does not stop it.
+        server.StopConnection()
         server.StartMultiClientServerMode(6950, True)
         Assert.True(WaitFor(Function() server.State = "Started", 5))
         Using a As New TcpClient, b As New TcpClient

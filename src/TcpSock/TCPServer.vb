@@ -86,6 +86,11 @@ Public Class TCPServer
     Public Sub StartMultiClientServerMode(ByVal Port As Integer, ByVal NoDelay As Boolean)
         m_Port = Port
         m_NoDelay = NoDelay
+        ' Cleared before the thread starts, so that an earlier StopConnection does not end this
+        ' run at once.
+        SyncLock m_sync
+            m_StopMultiClientServerMode = False
+        End SyncLock
 
         m_TCPMulitClientServerThread = New Thread(AddressOf TCPServerMultiClient)
         m_TCPMulitClientServerThread.Name = "TCPMulitClientServerThread on Port " & Port.ToString
@@ -113,6 +118,9 @@ Public Class TCPServer
     Public Sub StartSingleClientServerMode(ByVal Port As Integer, ByVal NoDelay As Boolean)
         m_Port = Port
         m_NoDelay = NoDelay
+        SyncLock m_sync
+            m_StopSingleClientServerMode = False
+        End SyncLock
 
         m_TCPSingleClientServerThread = New Thread(AddressOf TCPServerSingleClient)
         m_TCPSingleClientServerThread.Name = "TCPSingleClientServerThread on Port " & Port.ToString
@@ -135,6 +143,10 @@ Public Class TCPServer
         m_Port = Port
         m_NoDelay = NoDelay
         m_IP = IP
+        ' Cleared here rather than on the thread, so that a stop right after this call is kept.
+        SyncLock m_sync
+            m_StopClientOnlyMode = False
+        End SyncLock
 
         m_TCPClientOnlyModeThread = New Thread(AddressOf TCPClient)
         m_TCPClientOnlyModeThread.Name = "TCPClientOnlyModeThread on IP " & IP & " on Port " & Port.ToString
@@ -150,9 +162,8 @@ Public Class TCPServer
 
 
     ''' <summary>
-    ''' Sets all three stop flags. The server loops clear only their own flag when they stop, so
-    ''' flags for modes that are not running stay True. A later start of such a server mode exits on
-    ''' its first pass. Client mode clears its flag at startup.
+    ''' Sets all three stop flags. Flags for modes that are not running stay True until that mode is
+    ''' started again: each start clears its own flag.
     ''' </summary>
     Public Sub StopConnection()
         SyncLock m_sync
@@ -586,9 +597,6 @@ Public Class TCPServer
 
         Console.WriteLine("Trying to connect to IP " & m_IP & " on Port " & m_Port)
         RaiseStatusEvent("Waiting for connection...")
-
-        ' Cleared at startup, so an earlier StopConnection does not end this run at once.
-        m_StopClientOnlyMode = False
 
         While 1
 
