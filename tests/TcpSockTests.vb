@@ -64,4 +64,47 @@ Public Class TcpSockTests
         End Using
         listener.Stop()
     End Sub
+
+    ''' <summary>
+    ''' With a sync object, each mode is stopped while that object's thread queues messages. The
+    ''' stop's status events wait for that thread, so the server must not hold its lock meanwhile.
+    ''' </summary>
+    <Fact>
+    Public Sub EachModeStopsWhileTheSyncThreadQueuesMessages()
+        Dim sync As Control = Nothing
+        Dim ui As New Thread(Sub()
+                                 sync = New Control()
+                                 sync.CreateControl()
+                                 Application.Run()
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(WaitFor(Function() sync IsNot Nothing AndAlso sync.IsHandleCreated, 10))
+        Dim starts As Action(Of TCPServer)() = {
+            Sub(s) s.StartMultiClientServerMode(6960, True),
+            Sub(s) s.StartSingleClientServerMode(6961, True),
+            Sub(s) s.StartClientOnlyMode(HostAddress().ToString(), 6962, True)}
+        For Each start In starts
+            Dim server As New TCPServer(sync)
+            Dim lastStatus = ""
+            AddHandler server.StatusInfo, Sub(info) lastStatus = info
+            start(server)
+            Assert.True(WaitFor(Function() server.State <> "Stopped", 5))
+            Dim queued = sync.BeginInvoke(Sub()
+                                               server.StopConnection()
+                                               Try
+                                                   For n = 1 To 500
+                                                       server.SendByteMessage(New Byte() {1})
+                                                       Thread.Sleep(1)
+                                                   Next
+                                               Catch ex As ThreadInterruptedException
+                                               End Try
+                                           End Sub).AsyncWaitHandle.WaitOne(5000)
+            ' Where the two wait for each other, the interrupt frees the sync object's thread.
+            If Not queued Then ui.Interrupt()
+            Assert.True(queued)
+            Assert.True(WaitFor(Function() server.State = "Stopped" AndAlso lastStatus.EndsWith("stopped."), 5))
+        Next
+        sync.BeginInvoke(Sub() Application.ExitThread())
+    End Sub
 End Class

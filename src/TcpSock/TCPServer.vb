@@ -239,38 +239,43 @@ Public Class TCPServer
 
         While 1
 
+            Dim stopNow As Boolean
             SyncLock m_sync
-                If m_StopMultiClientServerMode Then
-                    ' Cleared so that a later start of this mode does not stop at once.
-                    m_StopMultiClientServerMode = False
-
-                    Try
-                        serverSocket.Shutdown(SocketShutdown.Both)
-                    Catch
-                    End Try
-
-                    serverSocket.Close()
-                    serverSocket = Nothing
-
-                    ' Every client still held is shut down before the loop exits. Each close is
-                    ' reported with a falling count.
-                    For i = 0 To sockList.Count - 1
-                        If Not sockList(i) Is Nothing Then
-                            DirectCast(sockList(i), TcpSock).tcpSock.Shutdown(SocketShutdown.Both)
-                            DirectCast(sockList(i), TcpSock).tcpSock.Close()
-                            Console.WriteLine("Client {0} disconnected.", i)
-                            clientCount -= 1
-                            RaiseStatusEvent("Client " & DirectCast(sockList(i), TcpSock).tcpClientIP.ToString & " disconnected, client count " & clientCount)
-                            sockList(i) = Nothing
-                        End If
-                    Next
-                    State = "Stopped"
-                    Console.WriteLine("MultiClientServer on Port " & m_Port & " disposed.")
-                    RaiseStatusEvent("Server on Port" & m_Port & "stopped.")
-
-                    Exit While
-                End If
+                stopNow = m_StopMultiClientServerMode
+                ' Cleared so that a later start of this mode does not stop at once.
+                m_StopMultiClientServerMode = False
             End SyncLock
+            ' The lock is not held while stopping: each status event waits for the sync object's
+            ' thread, which may itself be waiting for the lock in SendByteMessage.
+            If stopNow Then
+                Try
+                    serverSocket.Shutdown(SocketShutdown.Both)
+                Catch
+                End Try
+
+                serverSocket.Close()
+                serverSocket = Nothing
+
+                ' Every client still held is shut down before the loop exits. Each close is
+                ' reported with a falling count.
+                For i = 0 To sockList.Count - 1
+                    If Not sockList(i) Is Nothing Then
+                        DirectCast(sockList(i), TcpSock).tcpSock.Shutdown(SocketShutdown.Both)
+                        DirectCast(sockList(i), TcpSock).tcpSock.Close()
+                        Console.WriteLine("Client {0} disconnected.", i)
+                        clientCount -= 1
+                        RaiseStatusEvent("Client " & DirectCast(sockList(i), TcpSock).tcpClientIP.ToString & " disconnected, client count " & clientCount)
+                        sockList(i) = Nothing
+                    End If
+                Next
+                SyncLock m_sync
+                    State = "Stopped"
+                End SyncLock
+                Console.WriteLine("MultiClientServer on Port " & m_Port & " disposed.")
+                RaiseStatusEvent("Server on Port" & m_Port & "stopped.")
+
+                Exit While
+            End If
 
             'test if new client can be accepted
             If serverSocket.Poll(0, SelectMode.SelectRead) Then
@@ -428,25 +433,29 @@ Public Class TCPServer
 
         While 1
 
+            Dim stopNow As Boolean
             SyncLock m_sync
-                If m_StopSingleClientServerMode Then
-                    m_StopSingleClientServerMode = False
-
-                    serverSocket.Close()
-                    serverSocket = Nothing
-
-                    If clientSock IsNot Nothing Then
-                        clientSock.tcpSock.Shutdown(Net.Sockets.SocketShutdown.Both)
-                        clientSock.tcpSock.Close()
-                        clientSock = Nothing
-                    End If
-
-                    State = "Stopped"
-                    Console.WriteLine("SingleClientServer on Port " & m_Port & " disposed.")
-                    RaiseStatusEvent("Server on Port " & m_Port & " stopped.")
-                    Exit While
-                End If
+                stopNow = m_StopSingleClientServerMode
+                m_StopSingleClientServerMode = False
             End SyncLock
+            ' Stopped outside the lock, as in the multi-client loop.
+            If stopNow Then
+                serverSocket.Close()
+                serverSocket = Nothing
+
+                If clientSock IsNot Nothing Then
+                    clientSock.tcpSock.Shutdown(Net.Sockets.SocketShutdown.Both)
+                    clientSock.tcpSock.Close()
+                    clientSock = Nothing
+                End If
+
+                SyncLock m_sync
+                    State = "Stopped"
+                End SyncLock
+                Console.WriteLine("SingleClientServer on Port " & m_Port & " disposed.")
+                RaiseStatusEvent("Server on Port " & m_Port & " stopped.")
+                Exit While
+            End If
 
             'test if new client can be accepted
             If clientSock Is Nothing AndAlso serverSocket.Poll(0, SelectMode.SelectRead) Then
@@ -600,18 +609,23 @@ Public Class TCPServer
 
         While 1
 
+            Dim stopNow As Boolean
             SyncLock m_sync
-                If m_StopClientOnlyMode Then
-                    If Not clientSocket Is Nothing Then
-                        clientSocket.Close()
-                        clientSocket = Nothing
-                    End If
-                    State = "Stopped"
-                    Console.WriteLine("Client on Port " & m_Port & " disposed.")
-                    RaiseStatusEvent("Client stopped.")
-                    Exit While
-                End If
+                stopNow = m_StopClientOnlyMode
             End SyncLock
+            ' Stopped outside the lock, as in the multi-client loop.
+            If stopNow Then
+                If Not clientSocket Is Nothing Then
+                    clientSocket.Close()
+                    clientSocket = Nothing
+                End If
+                SyncLock m_sync
+                    State = "Stopped"
+                End SyncLock
+                Console.WriteLine("Client on Port " & m_Port & " disposed.")
+                RaiseStatusEvent("Client stopped.")
+                Exit While
+            End If
 
             'try connect
             If clientSocket Is Nothing Then
