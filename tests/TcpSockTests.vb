@@ -41,11 +41,19 @@ Public Class TcpSockTests
         Dim listener As New TcpListener(HostAddress(), 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
         Dim client As New TCPServer(Nothing)
         Dim received As New Concurrent.BlockingCollection(Of Byte())
         AddHandler client.NewMessage, Sub(bytes) received.Add(bytes)
         client.SendByteMessage(New Byte() {4, 5})
         client.StartClientOnlyMode(HostAddress().ToString(), port, True)
+        ' Refused, it tries again every pass, and leaves no socket open from each try.
+        Thread.Sleep(500)
+        Dim open = Directory.GetFiles("/proc/self/fd").Length
+        Thread.Sleep(1000)
+        Assert.InRange(Directory.GetFiles("/proc/self/fd").Length, 0, open + 10)
+        listener = New TcpListener(HostAddress(), port)
+        listener.Start()
         Using peer = listener.AcceptTcpClient()
             Dim got(1) As Byte
             peer.GetStream().Read(got, 0, 2)

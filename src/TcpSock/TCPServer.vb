@@ -225,6 +225,7 @@ Public Class TCPServer
             ' Up to 32 pending connections queue until the next pass accepts one.
             serverSocket.Listen(32)
         Catch ex As Exception
+            serverSocket.Close()
             MessageBox.Show("Could not create Server, Port " & m_Port & " is already in use.")
             Exit Sub
         End Try
@@ -407,6 +408,7 @@ Public Class TCPServer
             ' Backlog 0. No further connection is accepted while a client is attached.
             serverSocket.Listen(0)
         Catch ex As Exception
+            serverSocket.Close()
             RaiseStatusEvent("Could not create Server, Port " & m_Port & " is already in use.")
             Exit Sub
         End Try
@@ -637,8 +639,8 @@ Public Class TCPServer
                     End If
 
                     ' The socket is blocking, so Connect waits until it succeeds or fails. A
-                    ' failure sets clientSocket back to Nothing and the next pass retries about 10
-                    ' ms later.
+                    ' failure closes clientSocket and sets it back to Nothing, and the next pass
+                    ' retries about 10 ms later.
                     clientSocket.Connect(m_IP, m_Port)
 
                     SyncLock m_sync
@@ -648,6 +650,7 @@ Public Class TCPServer
                     RaiseStatusEvent("Client connected.")
 
                 Catch ex As Exception
+                    If clientSocket IsNot Nothing Then clientSocket.Close()
                     clientSocket = Nothing
                 End Try
             End If
