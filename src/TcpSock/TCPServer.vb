@@ -679,7 +679,7 @@ Public Class TCPServer
                         sin = clientSocket.Available
                         Dim Arr(sin - 1) As Byte
                         Try
-                            sin = clientSocket.Receive(Arr, 0, sin, SocketFlags.Partial)
+                            sin = clientSocket.Receive(Arr, 0, sin, SocketFlags.None)
                         Catch
                         End Try
 

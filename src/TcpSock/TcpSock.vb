@@ -23,7 +23,7 @@ Public Class TcpSock
         tcpByte = tcpSock.Available
         If tcpByte > tcpRecv.Length Then : tcpByte = tcpRecv.Length : End If
         Try
-            tcpByte = tcpSock.Receive(tcpRecv, 0, tcpByte, SocketFlags.Partial)
+            tcpByte = tcpSock.Receive(tcpRecv, 0, tcpByte, SocketFlags.None)
         Catch
             ' A failed receive returns zero and leaves tcpRead unchanged.
             Return 0
@@ -39,7 +39,7 @@ Public Class TcpSock
         ' Sized to the bytes available now; none yields an empty array.
         ReDim RBytes(tcpByte - 1)
         Try
-            tcpSock.Receive(RBytes, 0, tcpByte, SocketFlags.Partial)
+            tcpSock.Receive(RBytes, 0, tcpByte, SocketFlags.None)
         Catch
             Return 0
         End Try
