@@ -24,6 +24,10 @@ Public Class JobTests
         Assert.Equal("Pandoras Box CITP Desktop Streamer [" & index & "]", P.OnUi(Function() P.Main.Text))
         Assert.Equal("Port:" & P.Main.TCPPort, P.OnUi(Function() P.Main.lblPort.Text))
         Assert.Equal(HostAddress().ToString(), P.OnUi(Function() P.Main.lblIp.Text))
+        ' A console that resets its connection at once: the next one is still greeted.
+        Using reset As New TcpClient() With {.LingerState = New LingerOption(True, 0)}
+            reset.Connect(HostAddress(), P.Main.TCPPort)
+        End Using
         Using console As New CitpConsole(P.Main.TCPPort)
             Dim pnam = console.Read()
             Assert.Equal("PNam", Kind(pnam))

@@ -283,18 +283,20 @@ Public Class TCPServer
                 ' A read-ready listening socket means a connection is pending, so Accept returns
                 ' without waiting.
                 Dim found As Boolean = False
+                Dim client As TcpSock = AcceptClient(serverSocket)
+                If client Is Nothing Then Continue While
                 ' Freed slots are reused first. Each client keeps the same index for its whole
                 ' connection.
                 For ie = 0 To sockList.Count - 1
                     If sockList(ie) Is Nothing Then
-                        sockList(ie) = New TcpSock(serverSocket.Accept)
+                        sockList(ie) = client
                         found = True
                         Exit For
                     End If
                 Next
                 If Not found Then
                     ' ArrayList.Add returns the new index, so ie points at the added client.
-                    ie = sockList.Add(New TcpSock(serverSocket.Accept))
+                    ie = sockList.Add(client)
                 End If
                 Console.WriteLine("Client {0} connected.", ie)
                 Console.WriteLine(DirectCast(sockList(ie), TcpSock).tcpSock.RemoteEndPoint.ToString)
@@ -341,7 +343,11 @@ Public Class TCPServer
                         'write ReceivedString to Inputbox, pass through event to GUI
                         RaiseNewMessageEvent(ByteMsg)
                     Else
-                        DirectCast(sockList(i), TcpSock).tcpSock.Shutdown(SocketShutdown.Both)
+                        ' Shutdown throws where the peer reset the connection.
+                        Try
+                            DirectCast(sockList(i), TcpSock).tcpSock.Shutdown(SocketShutdown.Both)
+                        Catch
+                        End Try
                         DirectCast(sockList(i), TcpSock).tcpSock.Close()
                         Console.WriteLine("Client {0} disconnected.", i)
                         clientCount -= 1
@@ -462,7 +468,8 @@ Public Class TCPServer
             'test if new client can be accepted
             If clientSock Is Nothing AndAlso serverSocket.Poll(0, SelectMode.SelectRead) Then
                 ' Accept is polled only while no client is attached.
-                clientSock = New TcpSock(serverSocket.Accept)
+                clientSock = AcceptClient(serverSocket)
+                If clientSock Is Nothing Then Continue While
                 SyncLock m_sync
                     nodelayVal = ListenPort - 1
                 End SyncLock
@@ -548,7 +555,11 @@ Public Class TCPServer
                 If clientSock.RecvBytes(ByteMsg) > 0 Then
                     RaiseNewMessageEvent(ByteMsg)
                 Else
-                    clientSock.tcpSock.Shutdown(SocketShutdown.Both)
+                    ' Shutdown throws where the peer reset the connection.
+                    Try
+                        clientSock.tcpSock.Shutdown(SocketShutdown.Both)
+                    Catch
+                    End Try
                     clientSock.tcpSock.Close()
                     clientSock = Nothing
 
@@ -562,6 +573,20 @@ Public Class TCPServer
             Thread.Sleep(10)
         End While
     End Sub
+
+    ''' <summary>
+    ''' The next pending connection, or Nothing where the peer reset it before it was accepted.
+    ''' </summary>
+    Private Function AcceptClient(ByVal serverSocket As Sockets.Socket) As TcpSock
+        Dim accepted As Sockets.Socket = Nothing
+        Try
+            accepted = serverSocket.Accept
+            Return New TcpSock(accepted)
+        Catch ex As SocketException
+            If accepted IsNot Nothing Then accepted.Close()
+            Return Nothing
+        End Try
+    End Function
 
     ''' <summary>
     ''' Connects to m_IP:m_Port and retries on each pass until connected or stopped. After a
