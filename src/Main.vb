@@ -886,13 +886,14 @@ Public Class Main
                             Dim resHeight As Integer = dd(34) + dd(35) * 256
                             Dim FormatCode As Integer = dd(36)
                             ' The value is in seconds. For example, dd(37) = 5 gives a 5000 ms
-                            ' TimerOUT, and when it fires SendStream is cleared.
+                            ' TimerOUT, and when it fires SendStream is cleared. 0, which asks for
+                            ' one frame, streams for one second: an Interval of 0 throws.
                             Dim FormatTimeout As Byte = dd(37)      '* keepstreaming for dd[37] seconds
                             SyncLock m_sync
                                 SendStream = True
                             End SyncLock
                             TimerOUT.Stop()
-                            TimerOUT.Interval = 1000 * FormatTimeout
+                            TimerOUT.Interval = 1000 * Math.Max(CInt(FormatTimeout), 1)
                             TimerOUT.Start()
                         End If
 

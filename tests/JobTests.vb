@@ -107,6 +107,10 @@ Public Class JobTests
             console.Send(RqSt(2))
             Assert.InRange(group.Count(3), 10, 30)
             Assert.Equal(0, group.Count(1))
+            ' A timeout of 0 asks for one frame: it streams for a second.
+            console.Send(RqSt(0))
+            Assert.InRange(group.Count(2), 1, 15)
+            Assert.Equal(0, group.Count(1))
         End Using
     End Sub
 
