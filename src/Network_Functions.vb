@@ -177,11 +177,11 @@ Module NetworkInfo
 
             Next
 
-            ' Appended last, so it is IPList(0) only when nothing else was found. If name
-            ' resolution throws, it may not be added at all.
-            If Not IPList.Contains("127.0.0.1") Then IPList.Add("127.0.0.1")
         Catch ex As Exception
         End Try
+        ' Appended last, also when name resolution throws, so it is IPList(0) only when nothing
+        ' else was found, and IPList is never empty.
+        If Not IPList.Contains("127.0.0.1") Then IPList.Add("127.0.0.1")
 
 
     End Sub
