@@ -272,10 +272,8 @@ Module NetworkInfo
 
             NicIP = CStr(IPList.Item(0))
             Try
-                ' Collection indexes start at 1, so this is the first named adapter, not
-                ' necessarily the one holding NicIP. On an empty list it throws and Pindex becomes
-                ' -1.
-                Pindex = CType(IPAdapterNameList(1), NetworkAdapter).Pindex
+                ' The adapter that holds NicIP. Where none does, this throws and Pindex becomes -1.
+                Pindex = CType(IPAdapterIPv4List(NicIP), NetworkAdapter).Pindex
             Catch ex As Exception
                 Pindex = -1
             End Try
