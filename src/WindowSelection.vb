@@ -52,8 +52,9 @@ Public Class WindowSelection
     ''' </summary>
     Private Sub WindowSelection_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         If m_mousedown Then
-            Dim rect As New Pen(Color.RoyalBlue, 3)
-            e.Graphics.DrawRectangle(rect, SStart.X, SStart.Y, SSize.Width, SSize.Height)
+            Using rect As New Pen(Color.RoyalBlue, 3)
+                e.Graphics.DrawRectangle(rect, SStart.X, SStart.Y, SSize.Width, SSize.Height)
+            End Using
         End If
     End Sub
 End Class
