@@ -92,11 +92,11 @@ Public Class TCPServer
             m_StopMultiClientServerMode = False
         End SyncLock
 
-        m_TCPMulitClientServerThread = New Thread(AddressOf TCPServerMultiClient)
-        m_TCPMulitClientServerThread.Name = "TCPMulitClientServerThread on Port " & Port.ToString
-        m_TCPMulitClientServerThread.Start()
+        m_TCPMultiClientServerThread = New Thread(AddressOf TCPServerMultiClient)
+        m_TCPMultiClientServerThread.Name = "TCPMultiClientServerThread on Port " & Port.ToString
+        m_TCPMultiClientServerThread.Start()
     End Sub
-    Private m_TCPMulitClientServerThread As Thread
+    Private m_TCPMultiClientServerThread As Thread
     Private m_StopMultiClientServerMode As Boolean
     ''' <summary>
     ''' Only sets a flag. The worker sees it on its next pass, within about 10 ms, and shuts down
@@ -372,14 +372,13 @@ Public Class TCPServer
     ''' </summary>
     Private Sub TCPServerSingleClient()
         Dim ip As IPAddress = Nothing
-        Dim ListenPort As Integer
+        Dim appCount As Integer
         Try
 
             For i = 0 To Dns.GetHostEntry(My.Computer.Name).AddressList.Length - 1
 
                 If Dns.GetHostEntry(My.Computer.Name).AddressList(i).AddressFamily <> Sockets.AddressFamily.InterNetworkV6 Then
                     ip = Dns.GetHostEntry(My.Computer.Name).AddressList(i)
-                    Dim x As Object = ip.ToString
                     Exit For
                 End If
             Next
@@ -404,9 +403,8 @@ Public Class TCPServer
         End Try
 
         Dim clientSock As TcpSock = Nothing
-        Dim msg As String = Nothing
-        Dim nodelay As Char
-        Dim nodelayVal As Integer
+        Dim digit As Char
+        Dim instanceIndex As Integer
 
         Try
             serverSocket.Blocking = False
@@ -427,13 +425,13 @@ Public Class TCPServer
         RaiseStatusEvent("Server on Port " & m_Port & " started.")
 
         ' Starts at 1 and adds one per running process whose name contains "PB_Desktop_Streamer".
-        ' nodelayVal below is ListenPort - 1, which is that process count and never negative.
-        ListenPort = 1
+        ' instanceIndex below is appCount - 1, which is that process count and never negative.
+        appCount = 1
 
         Try
             For Each prs As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses()
                 If prs.ProcessName.Contains("PB_Desktop_Streamer") Then
-                    ListenPort += 1
+                    appCount += 1
                 End If
             Next
         Catch ex As Exception
@@ -471,32 +469,32 @@ Public Class TCPServer
                 clientSock = AcceptClient(serverSocket)
                 If clientSock Is Nothing Then Continue While
                 SyncLock m_sync
-                    nodelayVal = ListenPort - 1
+                    instanceIndex = appCount - 1
                 End SyncLock
 
-                ' Writes the decimal digits of nodelayVal as character codes into the shared
+                ' Writes the decimal digits of instanceIndex as character codes into the shared
                 ' message array. For 12, position 25 gets 49 ('1') and 26 gets 50 ('2'). Positions
                 ' not written keep earlier contents. For 5, positions 24 and 25 stay as they were.
-                If nodelayVal < 10 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(nodelay)
+                If instanceIndex < 10 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(digit)
                 End If
-                If nodelayVal < 100 And nodelayVal > 9 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(25) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(1, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(nodelay)
+                If instanceIndex < 100 And instanceIndex > 9 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(25) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(1, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(digit)
                 End If
 
                 ' Values of 1000 or more write no digits. The message goes out with whatever
                 ' digits it already held.
-                If nodelayVal < 1000 And nodelayVal > 99 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(24) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(1, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(25) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(2, 1)
-                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(nodelay)
+                If instanceIndex < 1000 And instanceIndex > 99 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(24) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(1, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(25) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(2, 1)
+                    UDPSender.CITP_Bytes_PNam_Message(26) = Convert.ToByte(digit)
                 End If
                 ' PNam is always sent before SInf, and both go before any queued output reaches
                 ' this client.
@@ -504,24 +502,24 @@ Public Class TCPServer
 
                 ' Same digits, but placed on every second byte: ones at 30, tens at 28, hundreds
                 ' at 26. For 12, position 28 gets 49 and 30 gets 50.
-                If nodelayVal < 10 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(nodelay)
+                If instanceIndex < 10 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(digit)
                 End If
-                If nodelayVal < 100 And nodelayVal > 9 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(28) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(1, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(nodelay)
+                If instanceIndex < 100 And instanceIndex > 9 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(28) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(1, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(digit)
                 End If
 
-                If nodelayVal < 1000 And nodelayVal > 99 Then
-                    nodelay = nodelayVal.ToString.Substring(0, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(26) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(1, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(28) = Convert.ToByte(nodelay)
-                    nodelay = nodelayVal.ToString.Substring(2, 1)
-                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(nodelay)
+                If instanceIndex < 1000 And instanceIndex > 99 Then
+                    digit = instanceIndex.ToString.Substring(0, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(26) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(1, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(28) = Convert.ToByte(digit)
+                    digit = instanceIndex.ToString.Substring(2, 1)
+                    UDPSender.CITP_Bytes_MSEX_SInf_Message(30) = Convert.ToByte(digit)
                 End If
 
                 clientSock.SendBytes(UDPSender.CITP_Bytes_MSEX_SInf_Message)
@@ -612,7 +610,6 @@ Public Class TCPServer
 
         Dim ep As IPEndPoint
         Dim sin As Integer
-        Dim sout As Integer = Nothing
 
         Try
             ' The local address only selects the address family of the socket. The connection
@@ -622,10 +619,7 @@ Public Class TCPServer
             RaiseStatusEvent("Client could not be started. Check Port settings.")
             Exit Sub
         End Try
-        sout = 0
         sin = 0
-
-        Dim buffer(1024) As Byte
 
         SyncLock m_sync
             State = "Waiting for connection..."
