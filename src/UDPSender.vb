@@ -32,8 +32,8 @@ Module UDPSender
                                                    &H4D, &H53, &H45, &H58, &H1, &H0, &H56, &H53, &H72, &H63, &H1, &H0, &H0, &H0, &H30, &H0, &H30, &H0, &H30, &H0, &H20, &H0, &H50, &H0, &H61, &H0, &H6E, &H0, &H64, &H0, &H6F, &H0, &H72, &H0, &H61, &H0, &H73, &H0, &H20, &H0, &H42, &H0, &H6F, &H0, &H78, &H0, &H0, &H0, &HFF, &HFF, &H1, &H0, &H90, &H0, &H90, &H0}
 
     Private m_UDPClient As UdpClient
-    Private m_GLOIP As IPAddress
-    Private m_GLOINTPORT As Integer
+    Private m_MulticastIP As IPAddress
+    Private m_MulticastPort As Integer
 
     '========================================================================================'
     '= UDP Initialize = 
@@ -43,33 +43,33 @@ Module UDPSender
         ' Splits the port into two bytes stored low first, e.g. 5000 gives high 19 and low 136.
         Dim Port As Int32 = Main.TCPPort
 
-        Dim CitP_PORT_HighBit As Integer = Math.Floor(Port / CInt(256))
-        Dim CitP_PORT_LowBit As Integer = Port - CitP_PORT_HighBit * CInt(256)
+        Dim CitP_PORT_HighByte As Integer = Math.Floor(Port / 256)
+        Dim CitP_PORT_LowByte As Integer = Port - CitP_PORT_HighByte * 256
 
         ' These writes run before the Try, so a port above 65535 or below zero makes CByte throw
         ' to the caller.
-        CITP_Bytes_Pinf_Message(25) = CByte(CitP_PORT_HighBit)
-        CITP_Bytes_Pinf_Message(24) = CByte(CitP_PORT_LowBit)
+        CITP_Bytes_Pinf_Message(25) = CByte(CitP_PORT_HighByte)
+        CITP_Bytes_Pinf_Message(24) = CByte(CitP_PORT_LowByte)
 
         ' Writes one ASCII digit per byte, right-aligned at index 40, e.g. AppCount 13 puts "12"
         ' in 39 and 40. Values of 1000 or more change nothing.
-        Dim iApplicationS As Integer = Main.AppCount - 1
-        If iApplicationS < 10 Then CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(0, 1)))
-        If iApplicationS < 100 And iApplicationS > 9 Then
-            CITP_Bytes_Pinf_Message(39) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(0, 1)))
-            CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(1, 1)))
+        Dim instanceIndex As Integer = Main.AppCount - 1
+        If instanceIndex < 10 Then CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(0, 1)))
+        If instanceIndex < 100 And instanceIndex > 9 Then
+            CITP_Bytes_Pinf_Message(39) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(0, 1)))
+            CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(1, 1)))
         End If
-        If iApplicationS < 1000 And iApplicationS > 99 Then
-            CITP_Bytes_Pinf_Message(38) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(0, 1)))
-            CITP_Bytes_Pinf_Message(39) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(1, 1)))
-            CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(iApplicationS.ToString.Substring(2, 1)))
+        If instanceIndex < 1000 And instanceIndex > 99 Then
+            CITP_Bytes_Pinf_Message(38) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(0, 1)))
+            CITP_Bytes_Pinf_Message(39) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(1, 1)))
+            CITP_Bytes_Pinf_Message(40) = System.Convert.ToByte(CChar(instanceIndex.ToString.Substring(2, 1)))
         End If
 
         ' Any failure below is swallowed, so no announcement goes out and later sends also fail
         ' without notice.
         Try
-            m_GLOIP = IPAddress.Parse("224.0.0.180")
-            m_GLOINTPORT = 4809
+            m_MulticastIP = IPAddress.Parse("224.0.0.180")
+            m_MulticastPort = 4809
 
             ' Closing the previous client first frees port 4809, so a repeat call to UDP_INIT can
             ' bind the new socket to it again.
@@ -86,17 +86,17 @@ Module UDPSender
             AdapterIP = Nothing
             NetworkInfo.GetAdapterIp(iAdapter, sAdapterIP, AdapterIP)
 
-            ip = New IPEndPoint(AdapterIP, m_GLOINTPORT)
+            ip = New IPEndPoint(AdapterIP, m_MulticastPort)
             ' With the group address set above, this test always holds, so the socket is always
             ' bound to the adapter's address.
-            If m_GLOIP.ToString() <> "127.0.0.1" Then
+            If m_MulticastIP.ToString() <> "127.0.0.1" Then
                 m_UDPClient.Client.Bind(ip)
             End If
 
-            m_UDPClient.JoinMulticastGroup(m_GLOIP)
+            m_UDPClient.JoinMulticastGroup(m_MulticastIP)
             ' Connect fixes the default destination, which every endpoint-less Send in this module
             ' needs.
-            m_UDPClient.Connect(m_GLOIP.ToString(), m_GLOINTPORT)
+            m_UDPClient.Connect(m_MulticastIP.ToString(), m_MulticastPort)
             m_UDPClient.Send(CITP_Bytes_Pinf_Message, CITP_Bytes_Pinf_Message.Length)
 
         Catch ex As Exception
