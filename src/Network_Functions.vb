@@ -27,7 +27,7 @@ Module NetworkInfo
     ''' </summary>
     Public Sub GetIPlist()
 
-        Dim strIPAddress As String
+        Dim strMacAddress As String
 
         Try
             Dim nics As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
@@ -86,19 +86,19 @@ Module NetworkInfo
 
             ' WMI gives the MAC colon-separated. Rows without a MAC return Nothing and are
             ' skipped.
-            strIPAddress = CStr(mo("MacAddress"))
+            strMacAddress = CStr(mo("MacAddress"))
 
-            If (strIPAddress IsNot Nothing) Then
+            If (strMacAddress IsNot Nothing) Then
                 ' remove colons from the mac address. caps don't seem to matter
-                Dim macparts() As String = Split(strIPAddress, ":")
+                Dim macparts() As String = Split(strMacAddress, ":")
                 Dim macaddrstr As New StringBuilder
                 For i = 0 To macparts.Length - 1
                     macaddrstr.Append(macparts(i))
                 Next
-                strIPAddress = macaddrstr.ToString()
+                strMacAddress = macaddrstr.ToString()
 
                 ' Only adapters accepted by the first pass are filled in from WMI.
-                If IPAdapterMacList.Contains(strIPAddress) Then
+                If IPAdapterMacList.Contains(strMacAddress) Then
                     Dim ipEnabled As Boolean = CBool(mo("IPEnabled"))
                     ' A skipped adapter keeps IPv4 = "", so it is later listed by name but not by
                     ' address.
@@ -107,21 +107,21 @@ Module NetworkInfo
                         Continue For
                     End If
 
-                    CType(IPAdapterMacList.Item(strIPAddress), NetworkAdapter).Caption = CStr(mo("Caption"))
-                    CType(IPAdapterMacList.Item(strIPAddress), NetworkAdapter).DHCPEnabled = CBool(mo("DHCPEnabled"))
+                    CType(IPAdapterMacList.Item(strMacAddress), NetworkAdapter).Caption = CStr(mo("Caption"))
+                    CType(IPAdapterMacList.Item(strMacAddress), NetworkAdapter).DHCPEnabled = CBool(mo("DHCPEnabled"))
 
                     Dim arrIP As String() = CType(mo("IPAddress"), String())
 
                     If (arrIP) IsNot Nothing Then
                         ' Only the first entry is kept. Further addresses on the same adapter are
                         ' ignored.
-                        CType(IPAdapterMacList.Item(strIPAddress), NetworkAdapter).IPv4 = arrIP(0)
+                        CType(IPAdapterMacList.Item(strMacAddress), NetworkAdapter).IPv4 = arrIP(0)
                     End If
 
                     Dim arrSub As String() = CType(mo("IPSubnet"), String())
 
                     If (arrSub) IsNot Nothing Then
-                        CType(IPAdapterMacList.Item(strIPAddress), NetworkAdapter).SubnetMask = arrSub(0)
+                        CType(IPAdapterMacList.Item(strMacAddress), NetworkAdapter).SubnetMask = arrSub(0)
                     End If
                 End If
             End If
@@ -193,9 +193,9 @@ Module NetworkInfo
     Public Function GetDefaultAdapter() As String
 
         Try
-            Dim B = CStr(IPList.Item(0))
+            Dim defaultIp = CStr(IPList.Item(0))
             For Each adapter As NetworkAdapter In IPAdapterNameList
-                If adapter.IPv4 = B Then
+                If adapter.IPv4 = defaultIp Then
                     Return (adapter.Name)
                 End If
             Next
