@@ -50,7 +50,7 @@ Public Class Main
     Private t_flipY As Boolean
 
 
-    Dim jgpEncoder As ImageCodecInfo = GetEncoder(ImageFormat.Jpeg)
+    Dim jpgEncoder As ImageCodecInfo = GetEncoder(ImageFormat.Jpeg)
     Dim myEncoder As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
     Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
     Dim myEncoderParameter As New System.Drawing.Imaging.EncoderParameter(myEncoder, 50)
@@ -91,7 +91,7 @@ Public Class Main
     Dim Receivedindex As Integer = 1
     Dim CITPHeaderReceived As Boolean = False
     Dim PacketCounter As Integer = 0
-    Dim PacektSize As Integer
+    Dim PacketSize As Integer
 
     ''' <summary>
     ''' The form is hidden first and the config is saved before the capture loop is told to stop.
@@ -279,14 +279,14 @@ Public Class Main
     Private Sub Main_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
 
     End Sub
-    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerUDPUpdate.Tick
+    Private Sub TimerUDPUpdate_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerUDPUpdate.Tick
         SyncLock m_sync
             ' Every 5000 ms a PINF is sent, under the lock.
             UDPSendPinf()
         End SyncLock
     End Sub
     Private Sub senderImages()
-        Dim sw As DateTime = Now, sw2 As DateTime = Now, imgseq As DateTime
+        Dim sw As DateTime = Now
         Dim sourceImage As Bitmap = Nothing, targetImage As FastBitmap, Delay As Double = 100
 
         While (1)
@@ -393,7 +393,7 @@ Public Class Main
                     Dim memstream As New MemoryStream
                     myEncoderParameters.Param(0) = myEncoderParameter
 
-                    sourceImage.Save(memstream, jgpEncoder, myEncoderParameters)
+                    sourceImage.Save(memstream, jpgEncoder, myEncoderParameters)
                     bytesout = memstream.ToArray
                     ' The JPEG message is 38 header bytes plus the encoded image plus one trailing
                     ' byte. Because of that the array is resized whenever the JPEG length changes.
@@ -452,9 +452,7 @@ Public Class Main
                 Sendbytes(6) = 0
                 Sendbytes(7) = 0
                 ' Message size *********************
-                Dim bufferS As Integer
-                bufferS = Sendbytes.Length
-                Dim len() As Byte = BitConverter.GetBytes(bufferS)
+                Dim len() As Byte = BitConverter.GetBytes(Sendbytes.Length)
                 Sendbytes(8) = len(0)
                 Sendbytes(9) = len(1)
                 Sendbytes(10) = len(2)
@@ -481,10 +479,7 @@ Public Class Main
                 Sendbytes(24) = 70   ' F
                 Sendbytes(25) = 114   ' r
                 ' SourceID *********************
-                Dim temp As Short
-
-                temp = t_VID
-                Dim vidbyte() As Byte = BitConverter.GetBytes(temp)
+                Dim vidbyte() As Byte = BitConverter.GetBytes(t_VID)
                 Sendbytes(26) = 0
                 Sendbytes(27) = 0
                 ' Format *********************
@@ -847,14 +842,14 @@ Public Class Main
                 If data(data.Count - 20) = 67 And data(data.Count - 19) = 73 And data(data.Count - 18) = 84 And data(data.Count - 17) = 80 Then   'check only first 4 "CITP"
                     ' Scans a sliding 20-byte window. Until "CITP" sits at index 0, the oldest
                     ' byte is dropped, so data.Count stays at 20. The message size is read
-                    ' little-endian from header bytes 8-11, so a 38-byte RqSt gives PacektSize 38.
+                    ' little-endian from header bytes 8-11, so a 38-byte RqSt gives PacketSize 38.
                     ' Sizes of 20 or less are never accepted as a packet.
-                    PacektSize = CType(data(data.Count - 20 + 8) + data(data.Count - 20 + 9) * 256 + data(data.Count - 20 + 10) * 256 * 256 + data(data.Count - 20 + 11) * 256 * 256 * 256, Integer)
-                    If PacektSize > 20 Then
+                    PacketSize = CType(data(data.Count - 20 + 8) + data(data.Count - 20 + 9) * 256 + data(data.Count - 20 + 10) * 256 * 256 + data(data.Count - 20 + 11) * 256 * 256 * 256, Integer)
+                    If PacketSize > 20 Then
                         ' When the header is found, the 20th byte has just been counted. The next
                         ' byte to arrive is byte 21, and PacketCounter is checked before it is
                         ' incremented. So PacketCounter equals the number of bytes received for
-                        ' this packet, and the packet completes when byte PacektSize arrives.
+                        ' this packet, and the packet completes when byte PacketSize arrives.
                         PacketCounter = 21               'Packet size (20 bytes Header) + 2 bytes offset
                         CITPHeaderReceived = True
                     End If
@@ -865,7 +860,7 @@ Public Class Main
             End If
         Else
             If CITPHeaderReceived = True Then
-                If PacketCounter = PacektSize Then  'Reached all Data from Array
+                If PacketCounter = PacketSize Then  'Reached all Data from Array
                     ' Bytearray from Complete Packet
                     Dim dd() As Byte = CType(data.ToArray(GetType(Byte)), Byte())             ' buildup complete data array
                     data.Clear()
@@ -906,27 +901,27 @@ Public Class Main
                                 TimerOUT.Start()
                                 ConIndex = AppCount - 1
                             End SyncLock
-                            Dim thishar As Char
+                            Dim digit As Char
                             ' The instance index is written as one ASCII digit every second byte,
                             ' ending at byte 34. For example, ConIndex 12 puts '1' at 32 and '2'
                             ' at 34. An index of 1000 or more leaves these bytes unchanged.
                             If ConIndex < 10 Then
-                                thishar = CType(ConIndex.ToString.Substring(0, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(thishar)
+                                digit = CType(ConIndex.ToString.Substring(0, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(digit)
                             End If
                             If ConIndex < 100 And ConIndex > 9 Then
-                                thishar = CType(ConIndex.ToString.Substring(0, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(32) = System.Convert.ToByte(thishar)
-                                thishar = CType(ConIndex.ToString.Substring(1, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(thishar)
+                                digit = CType(ConIndex.ToString.Substring(0, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(32) = System.Convert.ToByte(digit)
+                                digit = CType(ConIndex.ToString.Substring(1, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(digit)
                             End If
                             If ConIndex < 1000 And ConIndex > 99 Then
-                                thishar = CType(ConIndex.ToString.Substring(0, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(30) = System.Convert.ToByte(thishar)
-                                thishar = CType(ConIndex.ToString.Substring(1, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(32) = System.Convert.ToByte(thishar)
-                                thishar = CType(ConIndex.ToString.Substring(2, 1), Char)
-                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(thishar)
+                                digit = CType(ConIndex.ToString.Substring(0, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(30) = System.Convert.ToByte(digit)
+                                digit = CType(ConIndex.ToString.Substring(1, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(32) = System.Convert.ToByte(digit)
+                                digit = CType(ConIndex.ToString.Substring(2, 1), Char)
+                                CITP_Bytes_MSEX_VSrc_Message(34) = System.Convert.ToByte(digit)
                             End If
                             TCPServer.SendByteMessage(CITP_Bytes_MSEX_ELin_Message)
                             TCPServer.SendByteMessage(CITP_Bytes_MSEX_VSrc_Message)
