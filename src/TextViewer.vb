@@ -1,6 +1,6 @@
 Public Class TextViewer
 
-    Private Sub item_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub TextViewer_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         StartPosition = FormStartPosition.Manual
         ' Centres on Main, e.g. Main at (100,50) sized 800x600 with this 457x213 form gives
         ' (272,244).

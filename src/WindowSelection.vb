@@ -52,8 +52,8 @@ Public Class WindowSelection
     ''' </summary>
     Private Sub WindowSelection_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         If m_mousedown Then
-            Using rect As New Pen(Color.RoyalBlue, 3)
-                e.Graphics.DrawRectangle(rect, SStart.X, SStart.Y, SSize.Width, SSize.Height)
+            Using outline As New Pen(Color.RoyalBlue, 3)
+                e.Graphics.DrawRectangle(outline, SStart.X, SStart.Y, SSize.Width, SSize.Height)
             End Using
         End If
     End Sub
