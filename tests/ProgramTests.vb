@@ -1,8 +1,8 @@
 ''' <summary>
-''' The jobs, each through the one running program: its forms on their own UI thread, its TCP
-''' server, its multicast announcements and frames.
+''' What the program does, each through the one running program: its forms on their own UI
+''' thread, its TCP server, its multicast announcements and frames.
 ''' </summary>
-Public Class JobTests
+Public Class ProgramTests
     Implements IClassFixture(Of ProgramFixture)
 
     Private ReadOnly P As ProgramFixture
